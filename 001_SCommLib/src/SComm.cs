@@ -617,6 +617,44 @@ namespace SCommLib
 		}
 
 		/// <summary>
+		/// Writes Size bytes of Buffer to the port and returns how many the driver took.
+		/// </summary>
+		private unsafe int XmtCoreChrs(byte[] Buffer, int Size)
+		{
+			int written = 0;
+			lock (PortLock)
+			{
+				if (PortHandle > 0)
+				{
+					fixed (byte* p = Buffer)
+					{
+						WriteFile(PortHandle, p, Size, &written, 0);
+					}
+				}
+			}
+			return written;
+		}
+
+		/// <summary>
+		/// Reads at most Size bytes from the port into Buffer and returns how many arrived.
+		/// </summary>
+		private unsafe int RcvCoreChrs(byte[] Buffer, int Size)
+		{
+			int read = 0;
+			lock (PortLock)
+			{
+				if (PortHandle > 0 && Size > 0)
+				{
+					fixed (byte* p = Buffer)
+					{
+						ReadFile(PortHandle, p, Size, &read, 0);
+					}
+				}
+			}
+			return read;
+		}
+
+		/// <summary>
 		/// Both sizes are clamped to 1024..32767.
 		/// </summary>
 		private bool PortQueue(int PortIndex, int RSize, int XSize)

@@ -244,7 +244,7 @@ Partial Class Form1
         Me.SComm1.DTREnable = True
         Me.SComm1.EOFChar = CType(26, Byte)
         Me.SComm1.EOFEnable = False
-        Me.SComm1.Handshaking = SCommLib.HandshakeConstants.hsNone
+        Me.SComm1.Handshaking = SCommLib.HandshakeConstants.comNone
         Me.SComm1.InBufferSize = CType(4096, Short)
         Me.SComm1.InputLen = CType(0, Short)
         Me.SComm1.InputMode = SCommLib.InputModeConstants.comInputModeText

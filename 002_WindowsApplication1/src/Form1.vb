@@ -152,7 +152,7 @@ ErrHandler:
         Dim msgStart As Integer
 
         Select Case SComm1.CommEvent
-            Case SCommLib.EventConstants.eventReceive     'Receive
+            Case SCommLib.OnCommConstants.comEvReceive     'Receive
                 'Read the input buffer and display it to the user
                 msg = CStr(SComm1.Input)
                 ' Taken before appending so that only the new chunk is coloured green.
@@ -163,7 +163,7 @@ ErrHandler:
                 txtHistory.SelectionColor = Color.Green
 
                 txtRxLED.BackColor = Color.Green       'Green
-            Case SCommLib.EventConstants.eventCTSChange           'Clear to Send line
+            Case SCommLib.OnCommConstants.comEvCTS           'Clear to Send line
                 If SComm1.CTSHolding Then
                     'red
                     txtCtsLED.BackColor = Color.Red
@@ -171,7 +171,7 @@ ErrHandler:
                     'gray
                     txtCtsLED.BackColor = System.Drawing.ColorTranslator.FromOle(&H808080)
                 End If
-            Case SCommLib.EventConstants.eventDSRChange           'Data Set Ready line
+            Case SCommLib.OnCommConstants.comEvDSR           'Data Set Ready line
                 If SComm1.DSRHolding Then
                     'red
                     txtDsrLED.BackColor = Color.Red
@@ -179,7 +179,7 @@ ErrHandler:
                     'gray
                     txtDsrLED.BackColor = System.Drawing.ColorTranslator.FromOle(&H808080)
                 End If
-            Case SCommLib.EventConstants.eventCDChange         'Carrier Detect line
+            Case SCommLib.OnCommConstants.comEvCD         'Carrier Detect line
                 If SComm1.CDHolding Then
                     'red
                     txtDcdLED.BackColor = Color.Red

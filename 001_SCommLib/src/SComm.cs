@@ -239,7 +239,7 @@ namespace SCommLib
 
 		private uint PortBaud = 9600u;
 
-		private byte PortParity = 110;
+		private byte PortParity = 0;
 
 		private byte PortByteSize = 8;
 
@@ -298,9 +298,10 @@ namespace SCommLib
 		}
 
 		/// <summary>
-		/// Static, so it is shared by every SComm instance.
+		/// One per instance, so another port's transmit thread cannot reset it while this queue
+		/// holds data.
 		/// </summary>
-		private static ManualResetEvent XmtOK = new ManualResetEvent(initialState: false);
+		private ManualResetEvent XmtOK = new ManualResetEvent(initialState: false);
 
 		private static ManualResetEvent RcvOK = new ManualResetEvent(initialState: false);
 
@@ -1447,10 +1448,10 @@ namespace SCommLib
 					pPortParity = 0;
 					break;
 				case "e":
-					pPortParity = 1;
+					pPortParity = 2;
 					break;
 				case "o":
-					pPortParity = 2;
+					pPortParity = 1;
 					break;
 				case "m":
 					pPortParity = 3;
@@ -1469,7 +1470,7 @@ namespace SCommLib
 					b = 8;
 				}
 				byte pPortStopBits;
-				switch (MidString(text, num + 5, 3))
+				switch (MidString(text, num + 5).TrimEnd(','))
 				{
 				case "1":
 					pPortStopBits = 0;

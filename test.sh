@@ -12,4 +12,4 @@ for t in $tests; do
 done
 runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net452/xunit.console.exe
 [ -n "$DISPLAY" ] || xvfb="xvfb-run -a"
-$xvfb mono "$runner" $tests -parallel none
+$xvfb mono "$runner" $tests -parallel none -noshadow

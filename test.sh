@@ -7,7 +7,7 @@ export SCOMM_PORTS=$(mktemp -d)
 trap 'pkill -f "link=$SCOMM_PORTS/" || true; rm -rf "$SCOMM_PORTS"' EXIT
 tests="001_SCommLib/tests/bin/Debug/net48/SCommLib.Tests.dll 002_WindowsApplication1/tests/bin/Debug/net48/WindowsApplication1.Tests.dll"
 for t in $tests; do
-	dotnet build -v q -nologo "$(dirname "$t")/../../.."
+	dotnet build -v q -nologo -clp:ErrorsOnly "$(dirname "$t")/../../.."
 	stubs/lay.sh "$(dirname "$t")"
 done
 runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net452/xunit.console.exe

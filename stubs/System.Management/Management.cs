@@ -1,7 +1,6 @@
 // Stand-in for WMI's System.Management: only the members that SCommLib.dll calls. A query of
 // Win32_PnPEntity lists the ports COMn found in the folder that SCOMM_PORTS names.
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Runtime.InteropServices;

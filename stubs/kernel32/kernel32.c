@@ -78,7 +78,8 @@ static unsigned read_words(int fd, const char *ext, const char *const names[], c
 	size_t n = fread(text, 1, sizeof text - 1, f);
 	fclose(f);
 	text[n] = 0;
-	for (char *w = strtok(text, " \t\r\n,"); w; w = strtok(0, " \t\r\n,"))
+	char *rest;
+	for (char *w = strtok_r(text, " \t\r\n,", &rest); w; w = strtok_r(0, " \t\r\n,", &rest))
 		for (int i = 0; names[i]; i++)
 			if (!strcasecmp(w, names[i]))
 				result |= bits[i];

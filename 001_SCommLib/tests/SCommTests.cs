@@ -127,7 +127,7 @@ namespace SCommLib.Tests
 		public void L1_SetUpOpenAndClose()
 		{
 			SComm comm = New(1);
-			comm.Settings = "9600,n,8,1";
+			comm.Settings = "19200,e,7,2";
 			comm.Handshaking = HandshakeConstants.comRTSXonXoff;
 			comm.InBufferSize = 8192;
 			comm.OutBufferSize = 8192;
@@ -137,7 +137,7 @@ namespace SCommLib.Tests
 			comm.RTSEnable = true;
 			comm.PortOpen = true;
 			Assert.True(comm.PortOpen);
-			Assert.Equal(new uint[] { 9600, 8, 0, 0 }, Line(comm));
+			Assert.Equal(new uint[] { 19200, 7, 2, 2 }, Line(comm));
 			Assert.Equal(0x304u, Handshake(comm));
 			Assert.Equal("DTR RTS", Lines(1));
 			Assert.Throws<comPortIsOpen>(() => comm.PortOpen = true);

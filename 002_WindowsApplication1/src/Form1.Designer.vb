@@ -43,10 +43,6 @@ Partial Class Form1
         Me.Frame1.SuspendLayout()
         Me.SuspendLayout()
         '
-        'Timer1
-        '
-        Me.Timer1.Interval = 1000
-        '
         'cboPorts
         '
         Me.cboPorts.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)

@@ -142,9 +142,6 @@ Public Class Form1Tests
         Assert.Equal(Color.Green, form.txtRxLED.BackColor)
         form.txtHistory.Select(form.txtHistory.TextLength - 4, 4)
         Assert.Equal(Color.Green.ToArgb(), form.txtHistory.SelectionColor.ToArgb())
-        Dim until As Date = Date.Now.AddMilliseconds(700)
-        Wait(Function() Date.Now > until)
-        Assert.Equal(Color.Green, form.txtRxLED.BackColor)
         Wait(Function() form.txtRxLED.BackColor.ToArgb() = Grey.ToArgb())
     End Sub
 

@@ -157,8 +157,14 @@ int SetCommState(int fd, DCB *dcb)
 	t.c_cc[VSTOP] = dcb->XoffChar;
 	cfsetispeed(&t, speed);
 	cfsetospeed(&t, speed);
+	/* A pseudo-terminal holds only CS8 with no parity, and the C library reports EINVAL when
+	 * they differ: the rest is then applied without them. */
 	if (tcsetattr(fd, TCSANOW, &t) != 0)
-		return 0;
+	{
+		t.c_cflag = (t.c_cflag & ~(CSIZE | PARENB)) | CS8;
+		if (errno != EINVAL || tcsetattr(fd, TCSANOW, &t) != 0)
+			return 0;
+	}
 	ports[fd].dcb = *dcb;
 	return 1;
 }

@@ -311,6 +311,10 @@ namespace SCommLib
 			{
 				components.Dispose();
 			}
+			if (disposing)
+			{
+				PortOpen = false;
+			}
 			base.Dispose(disposing);
 		}
 
@@ -396,8 +400,9 @@ namespace SCommLib
 		}
 
 		/// <summary>
-		/// Receive-side poll loop running on RcvThread until PortHandle falls below 1. It sleeps 20
-		/// ms only when a pass raised nothing, so bursts are handled back to back.
+		/// Receive-side poll loop running on RcvThread until PortHandle falls below 1 or a reopen
+		/// has started another RcvThread. It sleeps 20 ms only when a pass raised nothing, so bursts
+		/// are handled back to back.
 		/// </summary>
 		private void PortCheck()
 		{
@@ -501,7 +506,7 @@ namespace SCommLib
 					Sleep(20);
 				}
 			}
-			while (PortHandle > 0);
+			while (PortHandle > 0 && RcvThread == Thread.CurrentThread);
 		}
 
 		/// <summary>
@@ -574,6 +579,7 @@ namespace SCommLib
 					}
 				}
 			}
+			ClosePort(num);
 			return -1;
 		}
 
@@ -780,10 +786,15 @@ namespace SCommLib
 				return false;
 			}
 			// Clears bit 2 and the RTS control bits, then 4096 puts 1 in the RTS field.
+			// Handshaking 2 and 3 put their CTS and RTS handshake bits back.
 			CfgDcb.Flags &= 0xFFFFCFFB;
 			if (Enable)
 			{
 				CfgDcb.Flags |= 4096u;
+			}
+			if (PortHandshaking > 1)
+			{
+				CfgDcb.Flags |= 12292u;
 			}
 			if (!SetCommState(PortIndex, ref CfgDcb))
 			{
@@ -859,7 +870,7 @@ namespace SCommLib
 				}
 				bool flag = false;
 				bool flag2 = false;
-				while (XmtCount > 0 && PortHandle > 0)
+				while (XmtCount > 0 && PortHandle > 0 && XmtThread == Thread.CurrentThread)
 				{
 					int num2;
 					lock (XmtBufLock)
@@ -931,7 +942,7 @@ namespace SCommLib
 					}
 				}
 			}
-			while (PortHandle > 0);
+			while (PortHandle > 0 && XmtThread == Thread.CurrentThread);
 		}
 
 		[Browsable(false)]
@@ -1475,6 +1486,7 @@ namespace SCommLib
 				case "1":
 					pPortStopBits = 0;
 					break;
+				case "1.5":
 				case "1d":
 					pPortStopBits = 1;
 					break;

@@ -139,6 +139,8 @@ namespace SCommLib.Tests
 			Assert.True(comm.PortOpen);
 			Assert.Equal(new uint[] { 19200, 7, 2, 2 }, Line(comm));
 			Assert.Equal(0x304u, Handshake(comm));
+			comm.RTSEnable = true;
+			Assert.Equal(0x304u, Handshake(comm));
 			Assert.Equal("DTR RTS", Lines(1));
 			Assert.Throws<comPortIsOpen>(() => comm.PortOpen = true);
 			Assert.Throws<comPortIsOpen>(() => comm.InBufferSize = 4096);
@@ -149,6 +151,9 @@ namespace SCommLib.Tests
 			Assert.Equal(0u, Handshake(comm));
 			comm.PortOpen = false;
 			Assert.False(comm.PortOpen);
+			Assert.Equal("", Lines(1));
+			comm.PortOpen = true;
+			comm.Dispose();
 			Assert.Equal("", Lines(1));
 		}
 
@@ -162,6 +167,32 @@ namespace SCommLib.Tests
 			Assert.Equal(0, comm.OutBufferCount);
 			Assert.Throws<comPortOperationFailed>(() => comm.PortOpen = true);
 			Assert.False(comm.PortOpen);
+			// SetCommState refuses 12345 baud after CreateFile took the port: it is closed again.
+			comm = New(1);
+			comm.Settings = "12345,n,8,1";
+			Assert.Throws<comPortOperationFailed>(() => comm.PortOpen = true);
+			Assert.Equal("", Lines(1));
+		}
+
+		[Fact]
+		public void L1_ReopenedPortStopsTheOldPollThread()
+		{
+			SComm far = Open(2);
+			SComm comm = Open(1, c => c.RThreshold = 1);
+			FieldInfo field = typeof(SComm).GetField("RcvThread", BindingFlags.NonPublic | BindingFlags.Instance);
+			Thread old = (Thread)field.GetValue(comm);
+			// Closed and opened again before the old poll thread has seen the close.
+			comm.OnComm += (sender, e) =>
+			{
+				if (field.GetValue(comm) == old)
+				{
+					comm.PortOpen = false;
+					comm.PortOpen = true;
+				}
+			};
+			far.Output = "x";
+			Wait(() => field.GetValue(comm) != old);
+			Assert.True(old.Join(1000));
 		}
 
 		[Fact]
@@ -334,6 +365,8 @@ namespace SCommLib.Tests
 			Assert.Equal(new uint[] { 19200, 7, 2, 2 }, Line(comm));
 			comm.Settings = "9600,o,8,1";
 			Assert.Equal(new uint[] { 9600, 8, 1, 0 }, Line(comm));
+			comm.Settings = "9600,n,5,1.5";
+			Assert.Equal(new uint[] { 9600, 5, 0, 1 }, Line(comm));
 		}
 	}
 }

@@ -243,7 +243,7 @@ namespace SCommLib
 
 		private byte PortByteSize = 8;
 
-		private byte PortStopBits = 1;
+		private byte PortStopBits = 0;
 
 		private int PortHandle = -1;
 

@@ -110,7 +110,7 @@ namespace SCommLib.Tests
 			return dcb;
 		}
 
-		/// <summary>Baud rate, data bits, parity (0 none, 1 odd, 2 even) and stop bits (0 one, 2 two).</summary>
+		/// <summary>Baud rate, data bits, parity (0 none, 1 odd, 2 even) and stop bits (0 one, 1 one and a half, 2 two).</summary>
 		private static uint[] Line(SComm comm)
 		{
 			byte[] dcb = Dcb(comm);
@@ -361,6 +361,7 @@ namespace SCommLib.Tests
 		public void Settings_GiveTheDeviceParityDataAndStopBits()
 		{
 			SComm comm = Open(1);
+			Assert.Equal(new uint[] { 9600, 8, 0, 0 }, Line(comm));
 			comm.Settings = "19200,e,7,2";
 			Assert.Equal(new uint[] { 19200, 7, 2, 2 }, Line(comm));
 			comm.Settings = "9600,o,8,1";

@@ -5,8 +5,8 @@
 set -e
 cd "$(dirname "$0")"
 export SCOMM_PORTS=${SCOMM_PORTS:-/tmp/scomm-ports}
-out=002_WindowsApplication1/src/bin/Debug/net48
-dotnet build -v q -nologo 002_WindowsApplication1/src >/dev/null
+out=WindowsApplication1/bin/Debug/net48
+dotnet build -v q -nologo WindowsApplication1 >/dev/null
 stubs/lay.sh $out
 [ -n "$DISPLAY" ] || xvfb="xvfb-run -a"
 exec $xvfb mono $out/WindowsApplication1.exe

@@ -5,7 +5,7 @@ set -e
 cd "$(dirname "$0")"
 export SCOMM_PORTS=$(mktemp -d)
 trap 'pkill -f "link=$SCOMM_PORTS/" || true; rm -rf "$SCOMM_PORTS"' EXIT
-tests="001_SCommLib/tests/bin/Debug/net48/SCommLib.Tests.dll 002_WindowsApplication1/tests/bin/Debug/net48/WindowsApplication1.Tests.dll"
+tests="SCommLib.Tests/bin/Debug/net48/SCommLib.Tests.dll WindowsApplication1.Tests/bin/Debug/net48/WindowsApplication1.Tests.dll"
 for t in $tests; do
 	dotnet build -v q -nologo -clp:ErrorsOnly "$(dirname "$t")/../../.."
 	stubs/lay.sh "$(dirname "$t")"

@@ -1,15 +1,11 @@
 using System;
 using System.Collections;
-using System.Collections.Generic;
 using System.ComponentModel;
 using System.ComponentModel.Design;
 using System.Diagnostics;
-using System.Drawing;
-using System.IO.Ports;
 using System.Management;
 using System.Reflection;
 using System.Runtime.InteropServices;
-using System.Security.Permissions;
 using System.Threading;
 using System.Windows.Forms;
 
@@ -167,14 +163,14 @@ namespace SCommLib
 
 		private bool ShowAbout;
 
-		private COMMSTAT SC;
+		private COMMSTAT CheckStat;
 
-		private COMMSTAT SS;
+		private COMMSTAT InQueStat;
 
 		private uint OldModemStatus;
 
 		[Category("Comm")]
-		private static Version DllViz;
+		private static Version DllFileVersion;
 
 		private _OnComm OnCommEvent;
 
@@ -288,10 +284,10 @@ namespace SCommLib
 				Context = AsyncOperationManager.SynchronizationContext;
 			}
 			Assembly executingAssembly = Assembly.GetExecutingAssembly();
-			DllViz = new Version(FileVersionInfo.GetVersionInfo(executingAssembly.Location).FileVersion);
+			DllFileVersion = new Version(FileVersionInfo.GetVersionInfo(executingAssembly.Location).FileVersion);
 			ShowAbout = true;
 			// A file version with Minor above 0 suppresses the about form.
-			if (DllViz.Minor > 0)
+			if (DllFileVersion.Minor > 0)
 			{
 				ShowAbout = false;
 			}
@@ -415,7 +411,7 @@ namespace SCommLib
 				{
 					if (PortHandle > 0)
 					{
-						ClearCommError(PortHandle, out Errors, out SC);
+						ClearCommError(PortHandle, out Errors, out CheckStat);
 					}
 				}
 				if (PortHandle < 1)
@@ -424,7 +420,7 @@ namespace SCommLib
 				}
 				// PortHandle is re-checked outside the lock because the port may have closed
 				// between passes.
-				InQueCount = (int)SC.InQueueBytes;
+				InQueCount = (int)CheckStat.InQueueBytes;
 				// This fires on every pass while the queue holds at least RThreshold bytes. With
 				// RThreshold 1 it repeats without sleeping until a handler reads the data.
 				if (RcvThreshold > 0 && InQueCount > RcvThreshold - 1)
@@ -519,10 +515,10 @@ namespace SCommLib
 			{
 				if (PortHandle > 0)
 				{
-					ClearCommError(PortHandle, out Errors, out SS);
+					ClearCommError(PortHandle, out Errors, out InQueStat);
 				}
 			}
-			uint cbInQue = SS.InQueueBytes;
+			uint cbInQue = InQueStat.InQueueBytes;
 			if (cbInQue > 32767)
 			{
 				return 32767;
@@ -1446,7 +1442,7 @@ namespace SCommLib
 				// 0..9999999 becomes 9600.
 				string text = (value + ",").ToLower();
 				int num = ParseCommChr(text, ",");
-				int num2 = ParsePreffix(text);
+				int num2 = ParsePrefix(text);
 				if (num2 < 0 || num2 > 9999999)
 				{
 					num2 = 9600;
@@ -1474,7 +1470,7 @@ namespace SCommLib
 					pPortParity = 0;
 					break;
 				}
-				byte b = (byte)ParsePreffix(MidString(text, num + 3, 1));
+				byte b = (byte)ParsePrefix(MidString(text, num + 3, 1));
 				// Data bits outside 5..8 fall back to 8.
 				if (b < 5 || b > 8)
 				{
@@ -1536,9 +1532,9 @@ namespace SCommLib
 			}
 		}
 
-		public Version DLLVersion => DllViz;
+		public Version DLLVersion => DllFileVersion;
 
-		public static Version DLLVer => DllViz;
+		public static Version DLLVer => DllFileVersion;
 
 		[Browsable(false)]
 		[DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
@@ -1607,7 +1603,7 @@ namespace SCommLib
 				{
 					text = string.Concat(item["Caption"]);
 					num = text.ToUpper().IndexOf("COM" + pNo);
-					if (num > -1 && ParsePreffix(text.Substring(num + 3)) == pNo)
+					if (num > -1 && ParsePrefix(text.Substring(num + 3)) == pNo)
 					{
 						return text;
 					}
@@ -1649,17 +1645,17 @@ namespace SCommLib
 		/// Reads leading digits only. For example, "115200,n" gives 115200; no digits or overflow
 		/// gives 0.
 		/// </summary>
-		private int ParsePreffix(string sSouce)
+		private int ParsePrefix(string sSource)
 		{
 			int result = 0;
 			string text = string.Empty;
-			for (int i = 1; i < sSouce.Length + 1; i++)
+			for (int i = 1; i < sSource.Length + 1; i++)
 			{
-				if (!isNumeric(MidString(sSouce, i, 1)))
+				if (!isNumeric(MidString(sSource, i, 1)))
 				{
 					break;
 				}
-				text += MidString(sSouce, i, 1);
+				text += MidString(sSource, i, 1);
 			}
 			if (int.TryParse(text, out result))
 			{
@@ -1678,9 +1674,9 @@ namespace SCommLib
 			return false;
 		}
 
-		private int ParseCommChr(string sSouce, string sChr)
+		private int ParseCommChr(string sSource, string sChr)
 		{
-			string text = sSouce;
+			string text = sSource;
 			return text.IndexOf(sChr) + 1;
 		}
 

@@ -1,10 +1,3 @@
-using System.Management;
-using System.Windows.Forms;
-
-using System.Runtime.InteropServices.ComTypes;
-
-using Microsoft.Win32.SafeHandles;
-
 namespace SCommLib
 {
 	public enum OnCommConstants : short

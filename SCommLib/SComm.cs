@@ -372,21 +372,21 @@ namespace SCommLib
 		{
 			uint ModemStatus = 0u;
 			GetCommModemStatus(PortHandle, ref ModemStatus);
-			return (byte)(ModemStatus & 0x80) == 128 || false;
+			return (ModemStatus & 0x80) == 128;
 		}
 
 		private bool GetModemStatCTS()
 		{
 			uint ModemStatus = 0u;
 			GetCommModemStatus(PortHandle, ref ModemStatus);
-			return (byte)(ModemStatus & 0x10) == 16 || false;
+			return (ModemStatus & 0x10) == 16;
 		}
 
 		private bool GetModemStatDSR()
 		{
 			uint ModemStatus = 0u;
 			GetCommModemStatus(PortHandle, ref ModemStatus);
-			return (byte)(ModemStatus & 0x20) == 32 || false;
+			return (ModemStatus & 0x20) == 32;
 		}
 
 		private bool GetPortSettings(int LPNo)
@@ -403,10 +403,10 @@ namespace SCommLib
 		private void PortCheck()
 		{
 			uint Errors = 0u;
-			bool flag;
+			bool raised;
 			do
 			{
-				flag = false;
+				raised = false;
 				lock (PortLock)
 				{
 					if (PortHandle > 0)
@@ -426,7 +426,7 @@ namespace SCommLib
 				if (RcvThreshold > 0 && InQueCount > RcvThreshold - 1)
 				{
 					FireOnComm(2);
-					flag = true;
+					raised = true;
 				}
 				// InputData sets EOFRcvd while reading, and the event is raised here on the poll
 				// thread.
@@ -434,11 +434,11 @@ namespace SCommLib
 				{
 					EOFRcvd = false;
 					FireOnComm(7);
-					flag = true;
+					raised = true;
 				}
 				if (Errors != 0)
 				{
-					flag = true;
+					raised = true;
 				}
 				// Each error bit returned by ClearCommError maps to its own event number. These
 				// checks must run before Errors is reused for the modem status below.
@@ -478,7 +478,7 @@ namespace SCommLib
 				// 0x80, 4 for 0x20, 6 for 0x40.
 				if (OldModemStatus != Errors)
 				{
-					flag = true;
+					raised = true;
 					if ((OldModemStatus & 0x10) != (Errors & 0x10))
 					{
 						FireOnComm(3);
@@ -497,7 +497,7 @@ namespace SCommLib
 					}
 				}
 				OldModemStatus = Errors;
-				if (!flag)
+				if (!raised)
 				{
 					Sleep(20);
 				}
@@ -528,22 +528,20 @@ namespace SCommLib
 
 		private int PortOpenSetup(int PortNumber)
 		{
-			string text = "COM" + PortNumber;
-			int num = -1;
 			// Opens for read and write with no sharing and requires the port to already exist.
-			num = CreateFile(text, 3221225472u, 0, 0, 3, 0, 0);
-			if (num == -1)
+			int handle = CreateFile("COM" + PortNumber, 3221225472u, 0, 0, 3, 0, 0);
+			if (handle == -1)
 			{
 				throw new comPortOperationFailed("SPort:PortOpenSetup CreateFile");
 			}
-			SetHandshaking(num, 3);
-			SetHandshaking(num, 0);
+			SetHandshaking(handle, 3);
+			SetHandshaking(handle, 0);
 			// DTR and RTS are raised while mode 0 is in effect; the configured mode is applied
 			// only afterwards.
-			SetDTR(num, Enable: true);
-			SetRTS(num, Enable: true);
-			SetHandshaking(num, PortHandshaking);
-			if (InitDCB(num))
+			SetDTR(handle, Enable: true);
+			SetRTS(handle, Enable: true);
+			SetHandshaking(handle, PortHandshaking);
+			if (InitDCB(handle))
 			{
 				UserBuf = new byte[OutBufSize];
 				LastIn = 0;
@@ -552,12 +550,12 @@ namespace SCommLib
 				XmtCount = 0;
 				// The driver transmit queue is requested at 1024 bytes. The component's own send
 				// buffer is UserBuf, sized by OutBufSize.
-				if (PortQueue(num, InBufSize, 1024))
+				if (PortQueue(handle, InBufSize, 1024))
 				{
 					InQueCount = 0;
 					XmtCount = 0;
 					// PurgeComm 15 combines all four abort and clear flags for both directions.
-					if (PurgeComm(num, 15) && GetCommState(num, ref CfgDcb))
+					if (PurgeComm(handle, 15) && GetCommState(handle, ref CfgDcb))
 					{
 						CfgDcb.XonChar = 17;
 						CfgDcb.XoffChar = 19;
@@ -568,14 +566,14 @@ namespace SCommLib
 						CfgDcb.ErrorChar = ParityReplaceDefault;
 						// An event mask of 0 disables driver event notification; PortCheck polls
 						// instead.
-						if (SetCommState(num, ref CfgDcb) && SetTimeOut(num, WriteTimeout) && GetCommModemStatus(num, ref OldModemStatus) && SetCommMask(num, 0))
+						if (SetCommState(handle, ref CfgDcb) && SetTimeOut(handle, WriteTimeout) && GetCommModemStatus(handle, ref OldModemStatus) && SetCommMask(handle, 0))
 						{
-							return num;
+							return handle;
 						}
 					}
 				}
 			}
-			ClosePort(num);
+			ClosePort(handle);
 			return -1;
 		}
 
@@ -586,37 +584,35 @@ namespace SCommLib
 		/// </summary>
 		private int XmtChrs(byte[] Buf)
 		{
-			int num = Buf.Length;
+			int count = Buf.Length;
 			lock (XmtBufLock)
 			{
-				int num2 = OutBufSize - XmtCount;
-				if (num > num2)
+				int free = OutBufSize - XmtCount;
+				if (count > free)
 				{
-					num = num2;
+					count = free;
 				}
-				for (int num3 = 0; num3 < num; num3++)
+				for (int i = 0; i < count; i++)
 				{
-					UserBuf[LastIn] = Buf[num3];
+					UserBuf[LastIn] = Buf[i];
 					LastIn++;
 					if (LastIn > OutBufSize - 1)
 					{
 						LastIn = 0;
 					}
 				}
-				XmtCount += num;
+				XmtCount += count;
 				if (XmtCount != 0)
 				{
 					XmtOK.Set();
 				}
 			}
-			return num;
+			return count;
 		}
 
 		private int XmtCoreChrs(byte[] Buffer)
 		{
-			int Size = 0;
-			Size = XmtCoreChrs(Buffer, Buffer.Length);
-			return Size;
+			return XmtCoreChrs(Buffer, Buffer.Length);
 		}
 
 		/// <summary>
@@ -662,25 +658,25 @@ namespace SCommLib
 		/// </summary>
 		private bool PortQueue(int PortIndex, int RSize, int XSize)
 		{
-			int num = RSize;
-			int num2 = XSize;
-			if (num < 1024)
+			int rxQueue = RSize;
+			int txQueue = XSize;
+			if (rxQueue < 1024)
 			{
-				num = 1024;
+				rxQueue = 1024;
 			}
-			if (num > 32767)
+			if (rxQueue > 32767)
 			{
-				num = 32767;
+				rxQueue = 32767;
 			}
-			if (num2 < 1024)
+			if (txQueue < 1024)
 			{
-				num2 = 1024;
+				txQueue = 1024;
 			}
-			if (num2 > 32767)
+			if (txQueue > 32767)
 			{
-				num2 = 32767;
+				txQueue = 32767;
 			}
-			return SetupComm(PortIndex, num, num2);
+			return SetupComm(PortIndex, rxQueue, txQueue);
 		}
 
 		private bool SetDTR(int PortIndex, bool Enable)
@@ -844,8 +840,8 @@ namespace SCommLib
 		/// </summary>
 		private void XmtThProc()
 		{
-			int num = 0;
-			byte[] array = new byte[64];
+			int written = 0;
+			byte[] chunk = new byte[64];
 			do
 			{
 				bFlush = false;
@@ -864,26 +860,26 @@ namespace SCommLib
 				{
 					XmtOK.WaitOne();
 				}
-				bool flag = false;
-				bool flag2 = false;
+				bool sent = false;
+				bool flushed = false;
 				while (XmtCount > 0 && PortHandle > 0 && XmtThread == Thread.CurrentThread)
 				{
-					int num2;
+					int count;
 					lock (XmtBufLock)
 					{
-						num2 = XmtCount;
-						if (num2 > 64)
+						count = XmtCount;
+						if (count > 64)
 						{
-							num2 = 64;
+							count = 64;
 						}
-						int num3 = LastOut;
-						for (int num4 = 0; num4 < num2; num4++)
+						int index = LastOut;
+						for (int i = 0; i < count; i++)
 						{
-							array[num4] = UserBuf[num3];
-							num3++;
-							if (num3 > OutBufSize - 1)
+							chunk[i] = UserBuf[index];
+							index++;
+							if (index > OutBufSize - 1)
 							{
-								num3 = 0;
+								index = 0;
 							}
 						}
 					}
@@ -891,25 +887,25 @@ namespace SCommLib
 					// whichever of these checks comes next.
 					if (bFlush)
 					{
-						flag2 = true;
+						flushed = true;
 						break;
 					}
 					lock (PortLock)
 					{
 						if (PortHandle > 1)
 						{
-							num = XmtCoreChrs(array, num2);
+							written = XmtCoreChrs(chunk, count);
 						}
 					}
 					if (bFlush)
 					{
-						flag2 = true;
+						flushed = true;
 						break;
 					}
 					lock (XmtBufLock)
 					{
-						XmtCount -= num;
-						LastOut += num;
+						XmtCount -= written;
+						LastOut += written;
 						if (LastOut > OutBufSize - 1)
 						{
 							// The read index wraps by subtracting the size. For example, LastOut
@@ -919,12 +915,12 @@ namespace SCommLib
 					}
 					if (bFlush)
 					{
-						flag2 = true;
+						flushed = true;
 						break;
 					}
-					flag = true;
+					sent = true;
 				}
-				if (!flag2 && SndThreshold > 0 && flag)
+				if (!flushed && SndThreshold > 0 && sent)
 				{
 					FireOnComm(1);
 				}
@@ -1052,7 +1048,7 @@ namespace SCommLib
 				PortHandshaking = (short)value;
 				if (PortHandle > 0)
 				{
-					SetHandshaking(PortHandle, (int)(short)value);
+					SetHandshaking(PortHandle, (int)value);
 				}
 			}
 		}
@@ -1070,10 +1066,10 @@ namespace SCommLib
 			{
 				// Any value empties the receive queue. EOF detection is suspended so the discarded
 				// bytes cannot raise event 7.
-				bool eOFEnableFlag = EOFEnableFlag;
+				bool eofEnable = EOFEnableFlag;
 				EOFEnableFlag = false;
 				InputData(999999999);
-				EOFEnableFlag = eOFEnableFlag;
+				EOFEnableFlag = eofEnable;
 				InQueCount = 0;
 			}
 		}
@@ -1119,30 +1115,29 @@ namespace SCommLib
 					throw new comPortIsNotOpen();
 				}
 				// InputLen 0 means up to 32767 bytes, capped at what is queued.
-				int num = InputLength;
-				if (num < 1)
+				int count = InputLength;
+				if (count < 1)
 				{
-					num = 32767;
+					count = 32767;
 				}
 				int inQue = GetInQue();
-				if (inQue < num)
+				if (inQue < count)
 				{
-					num = inQue;
+					count = inQue;
 				}
-				byte[] array = InputData(num);
+				byte[] data = InputData(count);
 				if (InputModes == 0)
 				{
 					// Text mode maps each byte to the char with the same code; no encoding is
 					// applied.
 					string text = string.Empty;
-					byte[] array2 = array;
-					foreach (byte num2 in array2)
+					foreach (byte b in data)
 					{
-						text += (char)num2;
+						text += (char)b;
 					}
 					return text;
 				}
-				return array;
+				return data;
 			}
 		}
 
@@ -1280,16 +1275,13 @@ namespace SCommLib
 					return;
 				}
 				// Each char keeps only its low byte. For example, U+00E9 becomes 0xE9.
-				byte[] array = new byte[((string)value).Length];
-				int num = 0;
 				string text = (string)value;
+				byte[] data = new byte[text.Length];
 				for (int i = 0; i < text.Length; i++)
 				{
-					char c = text[i];
-					array[num] = (byte)c;
-					num++;
+					data[i] = (byte)text[i];
 				}
-				XmtData(array);
+				XmtData(data);
 			}
 		}
 
@@ -1299,7 +1291,7 @@ namespace SCommLib
 		{
 			get
 			{
-				return string.Concat((object)(char)ParityReplaceDefault);
+				return ((char)ParityReplaceDefault).ToString();
 			}
 			set
 			{
@@ -1338,14 +1330,14 @@ namespace SCommLib
 					{
 						throw new comPortIsOpen("IBufferSize");
 					}
-					int num = PortOpenSetup(CommPortIndex);
-					if (num < 1)
+					int handle = PortOpenSetup(CommPortIndex);
+					if (handle < 1)
 					{
 						PortHandle = -1;
 						IsPortOpen = false;
 						throw new comPortOperationFailed("SPort:PortOpenSetup CreateFile");
 					}
-					PortHandle = num;
+					PortHandle = handle;
 					IsPortOpen = true;
 					RcvThread = new Thread(PortCheck);
 					RcvThread.IsBackground = true;
@@ -1364,7 +1356,7 @@ namespace SCommLib
 					LastOut = 0;
 					LastIn = 0;
 					int lastHandle = PortHandle;
-					bool flag;
+					bool closed;
 					lock (PortLock)
 					{
 						// The handle is cleared and XmtOK set under PortLock, so neither thread
@@ -1373,9 +1365,9 @@ namespace SCommLib
 						XmtOK.Set();
 						COMMEvent = 0;
 						IsPortOpen = false;
-						flag = CloseHandle(lastHandle);
+						closed = CloseHandle(lastHandle);
 					}
-					if (!flag)
+					if (!closed)
 					{
 						throw new comPortOperationFailed("SPort:PortOpenSetup CreateFile");
 					}
@@ -1441,15 +1433,15 @@ namespace SCommLib
 				// is 'e' and data bits is '7'. Baud is the leading digits; a value outside
 				// 0..9999999 becomes 9600.
 				string text = (value + ",").ToLower();
-				int num = ParseCommChr(text, ",");
-				int num2 = ParsePrefix(text);
-				if (num2 < 0 || num2 > 9999999)
+				int comma = ParseCommChr(text, ",");
+				int baud = ParsePrefix(text);
+				if (baud < 0 || baud > 9999999)
 				{
-					num2 = 9600;
+					baud = 9600;
 				}
-				uint pPortBaud = (uint)num2;
+				uint pPortBaud = (uint)baud;
 				byte pPortParity;
-				switch (MidString(text, num + 1, 1))
+				switch (MidString(text, comma + 1, 1))
 				{
 				case "n":
 					pPortParity = 0;
@@ -1470,14 +1462,14 @@ namespace SCommLib
 					pPortParity = 0;
 					break;
 				}
-				byte b = (byte)ParsePrefix(MidString(text, num + 3, 1));
+				byte dataBits = (byte)ParsePrefix(MidString(text, comma + 3, 1));
 				// Data bits outside 5..8 fall back to 8.
-				if (b < 5 || b > 8)
+				if (dataBits < 5 || dataBits > 8)
 				{
-					b = 8;
+					dataBits = 8;
 				}
 				byte pPortStopBits;
-				switch (MidString(text, num + 5).TrimEnd(','))
+				switch (MidString(text, comma + 5).TrimEnd(','))
 				{
 				case "1":
 					pPortStopBits = 0;
@@ -1498,7 +1490,7 @@ namespace SCommLib
 				commSetting = value;
 				PortBaud = pPortBaud;
 				PortParity = pPortParity;
-				PortByteSize = b;
+				PortByteSize = dataBits;
 				PortStopBits = pPortStopBits;
 				if (PortHandle > 0)
 				{
@@ -1562,21 +1554,21 @@ namespace SCommLib
 				throw new comPortIsNotOpen();
 			}
 			InQueCount = GetInQue();
-			int num = Size;
-			if (InQueCount < num)
+			int count = Size;
+			if (InQueCount < count)
 			{
-				num = InQueCount;
+				count = InQueCount;
 			}
-			byte[] array = new byte[num];
-			int num2 = RcvCoreChrs(array, num);
-			InQueCount -= num2;
-			byte[] array2 = new byte[num2];
+			byte[] buffer = new byte[count];
+			int read = RcvCoreChrs(buffer, count);
+			InQueCount -= read;
+			byte[] data = new byte[read];
 			if (EOFEnableFlag)
 			{
-				for (int i = 0; i < num2; i++)
+				for (int i = 0; i < read; i++)
 				{
-					array2[i] = array[i];
-					if (array2[i] == EOFCh)
+					data[i] = buffer[i];
+					if (data[i] == EOFCh)
 					{
 						EOFRcvd = true;
 					}
@@ -1584,16 +1576,16 @@ namespace SCommLib
 			}
 			else
 			{
-				Array.Copy(array, array2, num2);
+				Array.Copy(buffer, data, read);
 			}
-			return array2;
+			return data;
 		}
 
 		public string getPortName(int pNo)
 		{
 			ManagementObjectCollection instances = new ManagementObjectSearcher("Select * from Win32_PnPEntity").Get();
-			string text = string.Empty;
-			int num = 0;
+			string caption = string.Empty;
+			int index = 0;
 			foreach (ManagementObject item in instances)
 			{
 				// Only devices reporting ConfigManagerErrorCode 0 are checked. The digits after
@@ -1601,11 +1593,11 @@ namespace SCommLib
 				// nothing matches.
 				if (string.Concat(item["ConfigManagerErrorCode"]).ToUpper() == "0")
 				{
-					text = string.Concat(item["Caption"]);
-					num = text.ToUpper().IndexOf("COM" + pNo);
-					if (num > -1 && ParsePrefix(text.Substring(num + 3)) == pNo)
+					caption = string.Concat(item["Caption"]);
+					index = caption.ToUpper().IndexOf("COM" + pNo);
+					if (index > -1 && ParsePrefix(caption.Substring(index + 3)) == pNo)
 					{
-						return text;
+						return caption;
 					}
 				}
 			}
@@ -1648,16 +1640,16 @@ namespace SCommLib
 		private int ParsePrefix(string sSource)
 		{
 			int result = 0;
-			string text = string.Empty;
+			string digits = string.Empty;
 			for (int i = 1; i < sSource.Length + 1; i++)
 			{
 				if (!isNumeric(MidString(sSource, i, 1)))
 				{
 					break;
 				}
-				text += MidString(sSource, i, 1);
+				digits += MidString(sSource, i, 1);
 			}
-			if (int.TryParse(text, out result))
+			if (int.TryParse(digits, out result))
 			{
 				return result;
 			}
@@ -1676,8 +1668,7 @@ namespace SCommLib
 
 		private int ParseCommChr(string sSource, string sChr)
 		{
-			string text = sSource;
-			return text.IndexOf(sChr) + 1;
+			return sSource.IndexOf(sChr) + 1;
 		}
 
 		/// <summary>
@@ -1718,12 +1709,11 @@ namespace SCommLib
 		/// </summary>
 		private void FireOnComm(short EventNo)
 		{
-			short cOMMEvent = EventNo;
 			if (OnCommEvent != null)
 			{
 				lock (ReadBufLock)
 				{
-					COMMEvent = cOMMEvent;
+					COMMEvent = EventNo;
 					Context.Send(SendCommEvent, null);
 				}
 			}

@@ -425,7 +425,7 @@ namespace SCommLib
 				// RThreshold 1 it repeats without sleeping until a handler reads the data.
 				if (RcvThreshold > 0 && InQueCount > RcvThreshold - 1)
 				{
-					FireOnComm(2);
+					FireOnComm((short)OnCommConstants.comEvReceive);
 					raised = true;
 				}
 				// InputData sets EOFRcvd while reading, and the event is raised here on the poll
@@ -433,7 +433,7 @@ namespace SCommLib
 				if (EOFRcvd)
 				{
 					EOFRcvd = false;
-					FireOnComm(7);
+					FireOnComm((short)OnCommConstants.comEvEof);
 					raised = true;
 				}
 				if (Errors != 0)
@@ -444,23 +444,23 @@ namespace SCommLib
 				// checks must run before Errors is reused for the modem status below.
 				if ((Errors & 0x10) == 16)
 				{
-					FireOnComm(1001);
+					FireOnComm((short)ErrorConstants.comBreak);
 				}
 				if ((Errors & 8) == 8)
 				{
-					FireOnComm(1004);
+					FireOnComm((short)ErrorConstants.comFrame);
 				}
 				if ((Errors & 2) == 2)
 				{
-					FireOnComm(1006);
+					FireOnComm((short)ErrorConstants.comOverrun);
 				}
 				if ((Errors & 1) == 1)
 				{
-					FireOnComm(1008);
+					FireOnComm((short)ErrorConstants.comRxOver);
 				}
 				if ((Errors & 4) == 4)
 				{
-					FireOnComm(1009);
+					FireOnComm((short)ErrorConstants.comRxParity);
 				}
 				lock (PortLock)
 				{
@@ -474,26 +474,25 @@ namespace SCommLib
 					return;
 				}
 				// OldModemStatus is seeded when the port opens, so the first pass only reports
-				// real line changes. Each changed line bit gets its own event: 3 for 0x10, 5 for
-				// 0x80, 4 for 0x20, 6 for 0x40.
+				// real line changes. Each changed line bit gets its own event.
 				if (OldModemStatus != Errors)
 				{
 					raised = true;
 					if ((OldModemStatus & 0x10) != (Errors & 0x10))
 					{
-						FireOnComm(3);
+						FireOnComm((short)OnCommConstants.comEvCTS);
 					}
 					if ((OldModemStatus & 0x80) != (Errors & 0x80))
 					{
-						FireOnComm(5);
+						FireOnComm((short)OnCommConstants.comEvCD);
 					}
 					if ((OldModemStatus & 0x20) != (Errors & 0x20))
 					{
-						FireOnComm(4);
+						FireOnComm((short)OnCommConstants.comEvDSR);
 					}
 					if ((OldModemStatus & 0x40) != (Errors & 0x40))
 					{
-						FireOnComm(6);
+						FireOnComm((short)OnCommConstants.comEvRing);
 					}
 				}
 				OldModemStatus = Errors;
@@ -534,9 +533,9 @@ namespace SCommLib
 			{
 				throw new comPortOperationFailed("SPort:PortOpenSetup CreateFile");
 			}
-			SetHandshaking(handle, 3);
-			SetHandshaking(handle, 0);
-			// DTR and RTS are raised while mode 0 is in effect; the configured mode is applied
+			SetHandshaking(handle, (int)HandshakeConstants.comRTSXonXoff);
+			SetHandshaking(handle, (int)HandshakeConstants.comNone);
+			// DTR and RTS are raised while comNone is in effect; the configured mode is applied
 			// only afterwards.
 			SetDTR(handle, Enable: true);
 			SetRTS(handle, Enable: true);
@@ -709,9 +708,9 @@ namespace SCommLib
 		private bool SetHandshaking(int PortIndex, int Mode)
 		{
 			GetCommState(PortIndex, ref CfgDcb);
-			// Clears bits 2, 3, 8, 9, 12 and 13 before applying the mode. Mode 1 sets bits 8 and
-			// 9, mode 2 sets bits 2, 12 and 13, and mode 3 sets both groups. Modes 2 and 3
-			// overwrite the RTS-enable bit.
+			// Clears bits 2, 3, 8, 9, 12 and 13 before applying the mode. comXonXoff sets bits 8
+			// and 9, comRTS sets bits 2, 12 and 13, and comRTSXonXoff sets both groups; the last
+			// two overwrite the RTS-enable bit.
 			CfgDcb.Flags &= 0xFFFFCCF3;
 			if (SetRTSEnable)
 			{
@@ -719,17 +718,17 @@ namespace SCommLib
 			}
 			switch (Mode)
 			{
-			case 1:
+			case (int)HandshakeConstants.comXonXoff:
 				CfgDcb.Flags |= 768u;
 				break;
-			case 2:
+			case (int)HandshakeConstants.comRTS:
 				CfgDcb.Flags |= 12292u;
 				break;
-			case 3:
+			case (int)HandshakeConstants.comRTSXonXoff:
 				CfgDcb.Flags |= 12292u;
 				CfgDcb.Flags |= 768u;
 				break;
-			case 0:
+			case (int)HandshakeConstants.comNone:
 				break;
 			}
 			return SetCommState(PortIndex, ref CfgDcb);
@@ -760,8 +759,8 @@ namespace SCommLib
 
 		private bool SetRTS(int PortIndex, bool Enable)
 		{
-			// With Handshaking 2, RTS stays asserted and a request to drop it is refused.
-			if (!Enable && PortHandshaking == 2)
+			// With Handshaking comRTS, RTS stays asserted and a request to drop it is refused.
+			if (!Enable && PortHandshaking == (short)HandshakeConstants.comRTS)
 			{
 				return false;
 			}
@@ -778,7 +777,7 @@ namespace SCommLib
 				return false;
 			}
 			// Clears bit 2 and the RTS control bits, then 4096 puts 1 in the RTS field.
-			// Handshaking 2 and 3 put their CTS and RTS handshake bits back.
+			// comRTS and comRTSXonXoff put their CTS and RTS handshake bits back.
 			CfgDcb.Flags &= 0xFFFFCFFB;
 			if (Enable)
 			{
@@ -922,7 +921,7 @@ namespace SCommLib
 				}
 				if (!flushed && SndThreshold > 0 && sent)
 				{
-					FireOnComm(1);
+					FireOnComm((short)OnCommConstants.comEvSend);
 				}
 				if (bFlush)
 				{
@@ -1065,7 +1064,7 @@ namespace SCommLib
 			set
 			{
 				// Any value empties the receive queue. EOF detection is suspended so the discarded
-				// bytes cannot raise event 7.
+				// bytes cannot raise comEvEof.
 				bool eofEnable = EOFEnableFlag;
 				EOFEnableFlag = false;
 				InputData(999999999);
@@ -1126,7 +1125,7 @@ namespace SCommLib
 					count = inQue;
 				}
 				byte[] data = InputData(count);
-				if (InputModes == 0)
+				if (InputModes == (short)InputModeConstants.comInputModeText)
 				{
 					// Text mode maps each byte to the char with the same code; no encoding is
 					// applied.
@@ -1170,8 +1169,8 @@ namespace SCommLib
 			}
 			set
 			{
-				// Only text (0) and binary are accepted; other values are ignored.
-				if ((short)value == 0 || value == InputModeConstants.comInputModeBinary)
+				// Only text and binary are accepted; other values are ignored.
+				if (value == InputModeConstants.comInputModeText || value == InputModeConstants.comInputModeBinary)
 				{
 					InputModes = (short)value;
 				}
